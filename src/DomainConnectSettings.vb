@@ -1,0 +1,79 @@
+Imports System.DirectoryServices
+Imports System.DirectoryServices.AccountManagement
+
+Public Class DomainConnectSettings
+    Public Property DomainPath As String = String.Empty
+    Public Property UserName As String = String.Empty
+    Public Property Password As String = String.Empty
+
+    ''' <summary>
+    ''' DirectoryEntry binds lazily, so the child enumeration below is what actually contacts
+    ''' the directory. Any failure is returned as ErrorMessage instead of thrown.
+    ''' </summary>
+    Public Function TestConnection() As DomainConnectionResult
+        Dim result = New DomainConnectionResult()
+
+        Try
+            Dim dirEntry As DirectoryEntry
+            If String.IsNullOrEmpty(DomainPath) Then
+                dirEntry = New DirectoryEntry(DomainPath)
+            ElseIf String.IsNullOrEmpty(UserName) Then
+                dirEntry = New DirectoryEntry(DomainPath)
+            Else
+                dirEntry = New DirectoryEntry(DomainPath, UserName, Password)
+            End If
+
+            If Not dirEntry.Children Is Nothing Then
+                Dim de As DirectoryEntries = dirEntry.Children
+                For Each item As DirectoryEntry In de
+                Next
+                ' Reached only if enumerating every child succeeded.
+                result.ConnectionOk = True
+            End If
+        Catch ex As Exception
+            result.ErrorMessage = ex.Message
+            result.ConnectionOk = False
+        End Try
+
+        Return result
+    End Function
+End Class
+
+Namespace Types
+    Public Class DomainConnectSettings
+        Public Property DomainPath As String = String.Empty
+        Public Property UserName As String = String.Empty
+        Public Property Password As String = String.Empty
+
+        ''' <summary>
+        ''' The constructor does not connect. Enumerating children forces the bind, and exceptions
+        ''' become ErrorMessage with ConnectionOk False.
+        ''' </summary>
+        Public Function TestConnection() As DomainConnectionResult
+            Dim result = New DomainConnectionResult()
+
+            Try
+                Dim dirEntry As DirectoryEntry
+                If String.IsNullOrEmpty(DomainPath) Then
+                    dirEntry = New DirectoryEntry(DomainPath)
+                ElseIf String.IsNullOrEmpty(UserName) Then
+                    dirEntry = New DirectoryEntry(DomainPath)
+                Else
+                    dirEntry = New DirectoryEntry(DomainPath, UserName, Password)
+                End If
+
+                If Not dirEntry.Children Is Nothing Then
+                    Dim de As DirectoryEntries = dirEntry.Children
+                    For Each item As DirectoryEntry In de
+                    Next
+                    result.ConnectionOk = True
+                End If
+            Catch ex As Exception
+                result.ErrorMessage = ex.Message
+                result.ConnectionOk = False
+            End Try
+
+            Return result
+        End Function
+    End Class
+End Namespace
