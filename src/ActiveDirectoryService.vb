@@ -213,7 +213,7 @@ Public Module ActiveDirectoryService
         End If
 
         'Wenn kein Mitglied einer Windowsdomäne
-        Return True
+        Return False
     End Function
 
 #End Region
@@ -304,7 +304,7 @@ Public Module ActiveDirectoryService
                             ' GUID as AD reports it.
                             Dim id As New Guid(DirectCast(userGUID, Byte()))
                             If id = searchId Then
-                                r.ResultObject = user
+                                r = New GetObjectResult(searchId, user)
                             End If 'they can use this to preserve the link to your SQL record
                         End If
                     Next
@@ -344,7 +344,7 @@ Public Module ActiveDirectoryService
                         If userGUID IsNot Nothing Then 'check that there is a GUID
                             Dim id As New Guid(DirectCast(userGUID, Byte()))
                             If id = searchId Then
-                                r.ResultObject = user
+                                r = New GetObjectResult(searchId, user)
                             End If 'they can use this to preserve the link to your SQL record
                         End If
                     Next

@@ -257,7 +257,7 @@ Public Module VellaVia
                         If Not propGuidEntry Is Nothing Then
                             Dim propGuid = New Guid(CType(propGuidEntry, Byte()))
 
-                            If propGuid = userId Then tmpItem.ResultObject = entry
+                            If propGuid = userId Then tmpItem = New GetObjectResult(userId, entry)
                         End If
                     Next
                 End Using
@@ -286,7 +286,7 @@ Public Module VellaVia
                         Dim propGuidEntry = GetProperty(entry, "objectGUID")
                         If Not propGuidEntry Is Nothing Then
                             Dim propGuid = New Guid(CType(propGuidEntry, Byte()))
-                            If propGuid = userId Then tmpItem.ResultObject = entry
+                            If propGuid = userId Then tmpItem = New GetObjectResult(userId, entry)
                         End If
                     Next
                 End Using
