@@ -11,11 +11,6 @@ Public Class DirectoryTests
         AddHandler valmetra.technik.VellaVia.Message, Sub(msg, type) mMessages.Add(msg)
     End Sub
 
-    Private Sub Install()
-        Assert.True(ActiveDirectoryService.InstallDomain(Settings()))
-        Assert.True(valmetra.technik.VellaVia.InstallDomain(RootSettings()))
-    End Sub
-
     <Fact>
     Public Sub InstallDomainCreatesTheContainersAndThenFindsThem()
         Install()

@@ -16,6 +16,12 @@ Module DomainHost
         Return New DomainConnectSettings With {.DomainPath = s.DomainPath, .UserName = s.UserName, .Password = s.Password}
     End Function
 
+    ''' <summary>Sets the domain up through both modules, so that no test needs another's objects.</summary>
+    Public Sub Install()
+        Assert.True(ActiveDirectoryService.InstallDomain(Settings()))
+        Assert.True(valmetra.technik.VellaVia.InstallDomain(RootSettings()))
+    End Sub
+
     ''' <summary>A name that no other test run has used.</summary>
     Public Function NewName(prefix As String) As String
         Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8)

@@ -9,8 +9,7 @@ Public Class MembershipTests
     Public Sub New()
         AddHandler ActiveDirectoryService.Message, Sub(msg, type) mMessages.Add(msg)
         AddHandler valmetra.technik.VellaVia.Message, Sub(msg, type) mMessages.Add(msg)
-        Assert.True(ActiveDirectoryService.InstallDomain(Settings()))
-        Assert.True(valmetra.technik.VellaVia.InstallDomain(RootSettings()))
+        Install()
     End Sub
 
     ''' <summary>A new user with given and family name, mail and display name, and a new group.</summary>
