@@ -84,8 +84,8 @@ Public Class ALNOVIOSettings
         Dim result As Boolean = False
 
         If String.IsNullOrWhiteSpace(filename) Then
-            ' Unlike Load, this relative name resolves against the current working directory.
-            filename = DEFAULTFILENAME
+            ' As in Load, the default file sits in the folder of the executing assembly.
+            filename = Path.Combine(New System.IO.DirectoryInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).Parent.FullName, DEFAULTFILENAME)
         End If
 
         Dim json = JsonConvert.SerializeObject(Me)

@@ -374,7 +374,8 @@ Public Module ActiveDirectoryService
                 success = True
             End Using
         Catch muEx As MultipleMatchesException
-            success = True
+            ' More than one group matches groupName, so the user was not added.
+            RaiseEvent Message("Fehler beim Hinzufügen eines Benutzers zu einer Gruppe. Message: " & muEx.Message, MessageType.Warning)
         Catch ex As Exception
             RaiseEvent Message("Fehler beim Hinzufügen eines Benutzers zu einer Gruppe. Message: " & ex.Message, MessageType.Warning)
         End Try

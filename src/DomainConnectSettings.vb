@@ -13,8 +13,8 @@ Public Class DomainConnectSettings
     Public Function TestConnection() As DomainConnectionResult
         Dim result = New DomainConnectionResult()
 
+        Dim dirEntry As DirectoryEntry = Nothing
         Try
-            Dim dirEntry As DirectoryEntry
             If String.IsNullOrEmpty(DomainPath) Then
                 dirEntry = New DirectoryEntry(DomainPath)
             ElseIf String.IsNullOrEmpty(UserName) Then
@@ -26,6 +26,7 @@ Public Class DomainConnectSettings
             If Not dirEntry.Children Is Nothing Then
                 Dim de As DirectoryEntries = dirEntry.Children
                 For Each item As DirectoryEntry In de
+                    item.Dispose()
                 Next
                 ' Reached only if enumerating every child succeeded.
                 result.ConnectionOk = True
@@ -33,6 +34,8 @@ Public Class DomainConnectSettings
         Catch ex As Exception
             result.ErrorMessage = ex.Message
             result.ConnectionOk = False
+        Finally
+            If dirEntry IsNot Nothing Then dirEntry.Dispose()
         End Try
 
         Return result
@@ -52,8 +55,8 @@ Namespace Types
         Public Function TestConnection() As DomainConnectionResult
             Dim result = New DomainConnectionResult()
 
+            Dim dirEntry As DirectoryEntry = Nothing
             Try
-                Dim dirEntry As DirectoryEntry
                 If String.IsNullOrEmpty(DomainPath) Then
                     dirEntry = New DirectoryEntry(DomainPath)
                 ElseIf String.IsNullOrEmpty(UserName) Then
@@ -65,12 +68,15 @@ Namespace Types
                 If Not dirEntry.Children Is Nothing Then
                     Dim de As DirectoryEntries = dirEntry.Children
                     For Each item As DirectoryEntry In de
+                        item.Dispose()
                     Next
                     result.ConnectionOk = True
                 End If
             Catch ex As Exception
                 result.ErrorMessage = ex.Message
                 result.ConnectionOk = False
+            Finally
+                If dirEntry IsNot Nothing Then dirEntry.Dispose()
             End Try
 
             Return result

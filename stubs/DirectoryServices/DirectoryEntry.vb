@@ -5,6 +5,8 @@ Imports Novell.Directory.Ldap
 Namespace System.DirectoryServices
 
     Public Class DirectoryEntry
+        Implements IDisposable
+
         ' The server as the path names it; empty for a serverless path.
         Private ReadOnly mServer As String = ""
         Private ReadOnly mUserName As String
@@ -149,6 +151,11 @@ Namespace System.DirectoryServices
 
         Public Sub Close()
             mProperties = Nothing
+        End Sub
+
+        ''' <summary>As Close; the connection stays in LdapBinding's pool.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Close()
         End Sub
 
         Friend Shared Function NewEntry(parent As DirectoryEntry, relativeName As String, schemaClassName As String) As DirectoryEntry

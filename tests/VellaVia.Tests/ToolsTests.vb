@@ -21,6 +21,18 @@ Public Class ToolsTests
         Assert.Equal("222220", loaded.SqlPassword)
         Assert.Equal(ALNOVIOSettings.XEncrypt("AB"), loaded.SqlPassword)
         Assert.False(New ALNOVIOSettings().Load(file & ".missing"))
+
+        ' Without a file name, both use settings.json beside the library, whatever the working directory.
+        Dim workDir = Environment.CurrentDirectory
+        Try
+            Environment.CurrentDirectory = Path.GetTempPath()
+            Assert.True(saved.Save())
+            Assert.True(loaded.Load())
+            Assert.Equal(Path.Combine(Path.GetDirectoryName(GetType(ALNOVIOSettings).Assembly.Location), "settings.json"), loaded.CurrentFileName)
+        Finally
+            IO.File.Delete(loaded.CurrentFileName)
+            Environment.CurrentDirectory = workDir
+        End Try
     End Sub
 
     <Fact>

@@ -311,8 +311,8 @@ Public Module VellaVia
                 result = True
             End Using
         Catch ex2 As MultipleMatchesException
-            'Nicht relevant. User ist bereits Mitglied
-            result = True
+            'Gruppenname nicht eindeutig, der User wurde nicht hinzugefügt
+            RaiseEvent Message("Fehler beim Hinzufügen eines Benutzers zu einer Gruppe. Message: " & ex2.Message, MessageType.Warning)
         Catch ex As Exception
             RaiseEvent Message("Fehler beim Hinzufügen eines Benutzers zu einer Gruppe. Message: " & ex.Message, MessageType.Warning)
         End Try
@@ -428,6 +428,7 @@ Public Module VellaVia
     Private Sub LoadContainerProperties(ByRef container As DirectoryEntry, forceLocalSettings As Boolean)
         Dim propertyString As String = String.Empty
         mALNOVIOInfos = New ALNOVIOEnviromentInfos
+        mConatinerPropertyResult = String.Empty
 
         If forceLocalSettings = False Then
             'Container nullptr
