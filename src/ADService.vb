@@ -197,10 +197,10 @@ Public Class ADUser
         End If
         ' Active stays True unless userAccountControl is present as an Integer.
         If entry.Properties.Contains("userAccountControl") AndAlso entry.Properties("userAccountControl").Count > 0 AndAlso TypeOf entry.Properties("userAccountControl")(0) Is Integer Then
-            Dim integer_value As Integer = entry.Properties("userAccountControl")(0)
+            Dim userAccountControl As Integer = entry.Properties("userAccountControl")(0)
             ' Bit 0x2 of userAccountControl is the account-disabled flag. For example, 514 =
             ' 512 Or 2 is inactive, while 512 is active.
-            If (integer_value And &H2) AndAlso &H2 Then
+            If (userAccountControl And &H2) AndAlso &H2 Then
                 Me.Active = False
             End If
         End If
@@ -366,9 +366,9 @@ Namespace Types
                 Me.AnmeldeName = entry.Properties("sAMAccountName")(0)
             End If
             If entry.Properties.Contains("userAccountControl") AndAlso entry.Properties("userAccountControl").Count > 0 AndAlso TypeOf entry.Properties("userAccountControl")(0) Is Integer Then
-                Dim integer_value As Integer = entry.Properties("userAccountControl")(0)
+                Dim userAccountControl As Integer = entry.Properties("userAccountControl")(0)
                 ' The 0x2 bit marks a disabled account, so a value of 514 sets Active to False.
-                If (integer_value And &H2) AndAlso &H2 Then
+                If (userAccountControl And &H2) AndAlso &H2 Then
                     Me.Active = False
                 End If
             End If

@@ -57,19 +57,19 @@ Public Class ALNOVIOSettings
             ' their new values.
             Try
                 ' die Settings laden ...
-                Dim newA = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ALNOVIOSettings)(System.IO.File.ReadAllText(mFileName))
-                Me.SqlHost = newA.SqlHost
-                Me.SqlInstance = newA.SqlInstance
-                Me.SqlUser = newA.SqlUser
+                Dim loadedSettings = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ALNOVIOSettings)(System.IO.File.ReadAllText(mFileName))
+                Me.SqlHost = loadedSettings.SqlHost
+                Me.SqlInstance = loadedSettings.SqlInstance
+                Me.SqlUser = loadedSettings.SqlUser
 
-                Me.SqlPassword = XEncrypt(newA.SqlPassword)
+                Me.SqlPassword = XEncrypt(loadedSettings.SqlPassword)
 
 
-                Me.NotificationServerExternal = newA.NotificationServerExternal
-                Me.NotificationServerInternal = newA.NotificationServerInternal
-                Me.ApiUrlExternal = newA.ApiUrlExternal
-                Me.ApiUrlInternal = newA.ApiUrlInternal
-                Me.WorkDir = newA.WorkDir
+                Me.NotificationServerExternal = loadedSettings.NotificationServerExternal
+                Me.NotificationServerInternal = loadedSettings.NotificationServerInternal
+                Me.ApiUrlExternal = loadedSettings.ApiUrlExternal
+                Me.ApiUrlInternal = loadedSettings.ApiUrlInternal
+                Me.WorkDir = loadedSettings.WorkDir
 
                 result = True
             Catch ex As Exception

@@ -78,7 +78,7 @@ Public Module ActiveDirectoryService
     Private mDomainConnectionInfos As Types.DomainConnectSettings = Nothing
     Private mDomainName As String = String.Empty
     Private mContainerJsonString As String = String.Empty
-    Private mConatinerPropertyResult As String = String.Empty
+    Private mContainerPropertyResult As String = String.Empty
     Public ReadOnly Property DomainName As String
         Get
             Return mDomainName
@@ -105,7 +105,7 @@ Public Module ActiveDirectoryService
                 LoadContainerProperties(dirEntry)
                 result.ValmeTraContainerPath = dirEntry.Path
                 result.ContainerInfoString = mContainerJsonString
-                result.ContainerInspectionResult = mConatinerPropertyResult
+                result.ContainerInspectionResult = mContainerPropertyResult
 
                 'Domänennamen ermitteln
                 mDomainName = String.Empty
@@ -259,23 +259,23 @@ Public Module ActiveDirectoryService
     Public Function DeleteObjektschutzAdGruppe(name As String) As Boolean
         Dim dirEntries As DirectoryEntries
 
-        Dim sicherheitsgruppe As DirectoryEntry = Nothing
+        Dim objektschutzContainer As DirectoryEntry = Nothing
 
         Dim success As Boolean = False
         Try
             'entfernen aller AccessGroup-Zuordnungen
-            sicherheitsgruppe = GetValmetraContainer(CONTAINERNAME_OBJEKTSCHUTZ)
-            If sicherheitsgruppe IsNot Nothing Then
-                dirEntries = sicherheitsgruppe.Children
+            objektschutzContainer = GetValmetraContainer(CONTAINERNAME_OBJEKTSCHUTZ)
+            If objektschutzContainer IsNot Nothing Then
+                dirEntries = objektschutzContainer.Children
                 For Each accessGroupEntry As DirectoryEntry In dirEntries
                     'get groupname:
                     If accessGroupEntry.Name.Replace("CN=", String.Empty).Replace("cn=", String.Empty) = name Then
                         ' Removing the child deletes the group object itself from the directory.
-                        sicherheitsgruppe.Children.Remove(accessGroupEntry)
+                        objektschutzContainer.Children.Remove(accessGroupEntry)
                         Exit For
                     End If
                 Next
-                sicherheitsgruppe.CommitChanges()
+                objektschutzContainer.CommitChanges()
                 ' This is also True when no group with that name exists.
                 success = True
             End If
@@ -337,14 +337,14 @@ Public Module ActiveDirectoryService
             Try
 
                 Dim ds As New DirectorySearcher(Domain, "(&(objectCategory=Group)(objectClass=group))", New String() {"member"})
-                Using users = ds.FindAll() 'users are in Active Directory
-                    For Each userResult As SearchResult In users
-                        Dim user As DirectoryEntry = userResult.GetDirectoryEntry()
-                        Dim userGUID = GetProperty(user, "objectGUID") 'get their unique GUID
-                        If userGUID IsNot Nothing Then 'check that there is a GUID
-                            Dim id As New Guid(DirectCast(userGUID, Byte()))
+                Using groups = ds.FindAll() 'groups are in Active Directory
+                    For Each groupResult As SearchResult In groups
+                        Dim group As DirectoryEntry = groupResult.GetDirectoryEntry()
+                        Dim groupGUID = GetProperty(group, "objectGUID") 'get their unique GUID
+                        If groupGUID IsNot Nothing Then 'check that there is a GUID
+                            Dim id As New Guid(DirectCast(groupGUID, Byte()))
                             If id = searchId Then
-                                r = New GetObjectResult(searchId, user)
+                                r = New GetObjectResult(searchId, group)
                             End If 'they can use this to preserve the link to your SQL record
                         End If
                     Next
@@ -515,41 +515,41 @@ Public Module ActiveDirectoryService
         Return valmetraContainer
     End Function
     Private Function CreateValmetraObjektschutzContainer() As DirectoryEntry
-        Dim objekSchutzContainer As DirectoryEntry = Nothing
+        Dim objektschutzContainer As DirectoryEntry = Nothing
         If Not CheckValmetraContainer() Then
-            objekSchutzContainer = GetValmetraDirectoryContainer()
-            If objekSchutzContainer IsNot Nothing Then
-                objekSchutzContainer = objekSchutzContainer.Children.Add($"CN={CONTAINERNAME_OBJEKTSCHUTZ}", "container")
-                objekSchutzContainer.CommitChanges()
+            objektschutzContainer = GetValmetraDirectoryContainer()
+            If objektschutzContainer IsNot Nothing Then
+                objektschutzContainer = objektschutzContainer.Children.Add($"CN={CONTAINERNAME_OBJEKTSCHUTZ}", "container")
+                objektschutzContainer.CommitChanges()
             End If
         Else
-            objekSchutzContainer = GetValmetraContainer(CONTAINERNAME_OBJEKTSCHUTZ)
-            If objekSchutzContainer Is Nothing Then
-                objekSchutzContainer = GetValmetraDirectoryContainer()
-                objekSchutzContainer = objekSchutzContainer.Children.Add($"CN={CONTAINERNAME_OBJEKTSCHUTZ}", "container")
-                objekSchutzContainer.CommitChanges()
+            objektschutzContainer = GetValmetraContainer(CONTAINERNAME_OBJEKTSCHUTZ)
+            If objektschutzContainer Is Nothing Then
+                objektschutzContainer = GetValmetraDirectoryContainer()
+                objektschutzContainer = objektschutzContainer.Children.Add($"CN={CONTAINERNAME_OBJEKTSCHUTZ}", "container")
+                objektschutzContainer.CommitChanges()
             End If
         End If
-        Return objekSchutzContainer
+        Return objektschutzContainer
     End Function
 
     Private Sub LoadContainerProperties(ByRef container As DirectoryEntry)
         mALNOVIOInfos = New ALNOVIOEnviromentInfos
 
         ' The settings are stored as a JSON string in the container's description attribute.
-        Dim jsonstring As Object = GetProperty(container, SQLDATA_PROPERTYNAME)
+        Dim propertyValue As Object = GetProperty(container, SQLDATA_PROPERTYNAME)
 
-        Dim jstr As String = String.Empty
-        If jsonstring IsNot Nothing Then
-            jstr = jsonstring.ToString()
+        Dim jsonString As String = String.Empty
+        If propertyValue IsNot Nothing Then
+            jsonString = propertyValue.ToString()
         End If
 
         ' A missing or empty attribute keeps the fresh default instance. Invalid JSON throws from
         ' DeserializeObject, and the JSON text "null" leaves mALNOVIOInfos as Nothing.
-        If Not String.IsNullOrEmpty(jstr) Then
-            mALNOVIOInfos = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ALNOVIOEnviromentInfos)(jstr)
+        If Not String.IsNullOrEmpty(jsonString) Then
+            mALNOVIOInfos = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ALNOVIOEnviromentInfos)(jsonString)
         End If
-        mContainerJsonString = jstr
+        mContainerJsonString = jsonString
     End Sub
 
     Private Sub SaveContainerProperties(ByRef container As DirectoryEntry)

@@ -14,7 +14,7 @@ Public Module VellaVia
     Dim mDomainConnectionInfos As DomainConnectSettings = Nothing
     Dim mDomainName As String = String.Empty
     Dim mContainerJsonString As String = String.Empty
-    Dim mConatinerPropertyResult As String = String.Empty
+    Dim mContainerPropertyResult As String = String.Empty
 
     Public ReadOnly Property ALNOVIOInfos As ALNOVIOEnviromentInfos
         Get
@@ -67,7 +67,7 @@ Public Module VellaVia
                 LoadContainerProperties(alnovioContainer, forceLocalSettings)
                 result.ValmeTraContainerPath = alnovioContainer.Path
                 result.ContainerInfoString = mContainerJsonString
-                result.ContainerInspectionResult = mConatinerPropertyResult
+                result.ContainerInspectionResult = mContainerPropertyResult
 
                 'Read Domain
                 mDomainName = String.Empty
@@ -113,13 +113,13 @@ Public Module VellaVia
         Dim result As Boolean
         Dim joinStatus As Win32.NetJoinStatus = Win32.NetJoinStatus.NetSetupUnknownStatus
         Dim lpNameBuffer As IntPtr = IntPtr.Zero
-        Dim getJoinInformation As Integer = Win32.NetGetJoinInformation(Nothing, lpNameBuffer, joinStatus)
+        Dim returnCode As Integer = Win32.NetGetJoinInformation(Nothing, lpNameBuffer, joinStatus)
 
         If lpNameBuffer <> IntPtr.Zero Then
             Win32.NetApiBufferFree(lpNameBuffer)
         End If
 
-        If getJoinInformation = 0 Then
+        If returnCode = 0 Then
             If joinStatus = Win32.NetJoinStatus.NetSetupDomainName Then
                 result = True
             Else
@@ -274,8 +274,8 @@ Public Module VellaVia
     Public Function GetAdGroupById(ByVal list As List(Of Guid)) As List(Of GetObjectResult)
         Dim result As New List(Of GetObjectResult)
 
-        For Each userId As Guid In list
-            Dim tmpItem As New GetObjectResult(userId, Nothing)
+        For Each groupId As Guid In list
+            Dim tmpItem As New GetObjectResult(groupId, Nothing)
 
             Try
                 'Find group
@@ -286,12 +286,12 @@ Public Module VellaVia
                         Dim propGuidEntry = GetProperty(entry, "objectGUID")
                         If Not propGuidEntry Is Nothing Then
                             Dim propGuid = New Guid(CType(propGuidEntry, Byte()))
-                            If propGuid = userId Then tmpItem = New GetObjectResult(userId, entry)
+                            If propGuid = groupId Then tmpItem = New GetObjectResult(groupId, entry)
                         End If
                     Next
                 End Using
             Catch ex As Exception
-                RaiseEvent Message(String.Format("Exception @ GetObjectsById. CurrentId: '{0}'. Message: {1}", userId, ex.Message), MessageType.Warning)
+                RaiseEvent Message(String.Format("Exception @ GetObjectsById. CurrentId: '{0}'. Message: {1}", groupId, ex.Message), MessageType.Warning)
             End Try
 
             result.Add(tmpItem)
@@ -428,14 +428,14 @@ Public Module VellaVia
     Private Sub LoadContainerProperties(ByRef container As DirectoryEntry, forceLocalSettings As Boolean)
         Dim propertyString As String = String.Empty
         mALNOVIOInfos = New ALNOVIOEnviromentInfos
-        mConatinerPropertyResult = String.Empty
+        mContainerPropertyResult = String.Empty
 
         If forceLocalSettings = False Then
             'Container nullptr
             If Not container.Properties Is Nothing AndAlso Not container.Properties.PropertyNames Is Nothing Then
                 'Load container properties
                 For Each name As String In container.Properties.PropertyNames
-                    mConatinerPropertyResult &= "  [P]" & name & vbNewLine
+                    mContainerPropertyResult &= "  [P]" & name & vbNewLine
                     If name = SQLDATA_PROPERTYNAME Then
                         If Not container.Properties(name) Is Nothing Then
                             propertyString = container.Properties(name).Value
@@ -443,7 +443,7 @@ Public Module VellaVia
                     End If
                 Next
             Else
-                mConatinerPropertyResult &= $"Unable to access [container.Properties]" & vbNewLine
+                mContainerPropertyResult &= $"Unable to access [container.Properties]" & vbNewLine
             End If
         End If
 
@@ -452,21 +452,21 @@ Public Module VellaVia
             mALNOVIOInfos = JsonConvert.DeserializeObject(Of ALNOVIOEnviromentInfos)(propertyString)
         Else
             'Suchen nach JSON Config
-            mConatinerPropertyResult &= $"Container JSON Property not found, loading settings.json" & vbNewLine
+            mContainerPropertyResult &= $"Container JSON Property not found, loading settings.json" & vbNewLine
 
-            Dim w4cfg As New ALNOVIOSettings
+            Dim localSettings As New ALNOVIOSettings
             Try
-                If w4cfg.Load("") Then
+                If localSettings.Load("") Then
                     'ALNOVIO Settings in ALNOVIOEnviromentInfos übergeben
-                    mALNOVIOInfos.SqlServer_Host = w4cfg.SqlHost
-                    mALNOVIOInfos.SqlServer_Instance = w4cfg.SqlInstance
-                    mALNOVIOInfos.SqlServer_Username = w4cfg.SqlUser
-                    mALNOVIOInfos.SqlServer_Password = XDecrypt(w4cfg.SqlPassword)
+                    mALNOVIOInfos.SqlServer_Host = localSettings.SqlHost
+                    mALNOVIOInfos.SqlServer_Instance = localSettings.SqlInstance
+                    mALNOVIOInfos.SqlServer_Username = localSettings.SqlUser
+                    mALNOVIOInfos.SqlServer_Password = XDecrypt(localSettings.SqlPassword)
 
-                    mALNOVIOInfos.ApiUrlExternal = w4cfg.ApiUrlExternal
-                    mALNOVIOInfos.ApiUrlInternal = w4cfg.ApiUrlInternal
-                    mALNOVIOInfos.NotificationServerExternal = w4cfg.NotificationServerExternal
-                    mALNOVIOInfos.NotificationServerInternal = w4cfg.NotificationServerInternal
+                    mALNOVIOInfos.ApiUrlExternal = localSettings.ApiUrlExternal
+                    mALNOVIOInfos.ApiUrlInternal = localSettings.ApiUrlInternal
+                    mALNOVIOInfos.NotificationServerExternal = localSettings.NotificationServerExternal
+                    mALNOVIOInfos.NotificationServerInternal = localSettings.NotificationServerInternal
                 Else
                     mALNOVIOInfos = Nothing
                 End If
@@ -475,7 +475,7 @@ Public Module VellaVia
                 mALNOVIOInfos = Nothing
             End Try
 
-            mConatinerPropertyResult &= "ALNOVIOSettings.Filename: " & w4cfg.CurrentFileName & vbNewLine
+            mContainerPropertyResult &= "ALNOVIOSettings.Filename: " & localSettings.CurrentFileName & vbNewLine
         End If
 
         mContainerJsonString = propertyString
