@@ -200,7 +200,7 @@ Public Class ADUser
             Dim userAccountControl As Integer = entry.Properties("userAccountControl")(0)
             ' Bit 0x2 of userAccountControl is the account-disabled flag. For example, 514 =
             ' 512 Or 2 is inactive, while 512 is active.
-            If (userAccountControl And &H2) AndAlso &H2 Then
+            If (userAccountControl And &H2) <> 0 Then
                 Me.Active = False
             End If
         End If
@@ -368,7 +368,7 @@ Namespace Types
             If entry.Properties.Contains("userAccountControl") AndAlso entry.Properties("userAccountControl").Count > 0 AndAlso TypeOf entry.Properties("userAccountControl")(0) Is Integer Then
                 Dim userAccountControl As Integer = entry.Properties("userAccountControl")(0)
                 ' The 0x2 bit marks a disabled account, so a value of 514 sets Active to False.
-                If (userAccountControl And &H2) AndAlso &H2 Then
+                If (userAccountControl And &H2) <> 0 Then
                     Me.Active = False
                 End If
             End If

@@ -45,19 +45,19 @@ Public Class ALNOVIOSettings
         If String.IsNullOrWhiteSpace(filename) Then
             ' The default file sits in the folder of the executing assembly, not in the current
             ' directory.
-            mFileName = Path.Combine(New System.IO.DirectoryInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).Parent.FullName, DEFAULTFILENAME)
+            mFileName = Path.Combine(New DirectoryInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).Parent.FullName, DEFAULTFILENAME)
         Else
             mFileName = filename
         End If
 
         ' A missing file returns False and leaves every value unchanged; only mFileName is
         ' updated.
-        If System.IO.File.Exists(mFileName) Then
+        If File.Exists(mFileName) Then
             ' Any read or parse error returns False, but fields assigned before the error keep
             ' their new values.
             Try
                 ' die Settings laden ...
-                Dim loadedSettings = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ALNOVIOSettings)(System.IO.File.ReadAllText(mFileName))
+                Dim loadedSettings = JsonConvert.DeserializeObject(Of ALNOVIOSettings)(File.ReadAllText(mFileName))
                 Me.SqlHost = loadedSettings.SqlHost
                 Me.SqlInstance = loadedSettings.SqlInstance
                 Me.SqlUser = loadedSettings.SqlUser
@@ -85,7 +85,7 @@ Public Class ALNOVIOSettings
 
         If String.IsNullOrWhiteSpace(filename) Then
             ' As in Load, the default file sits in the folder of the executing assembly.
-            filename = Path.Combine(New System.IO.DirectoryInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).Parent.FullName, DEFAULTFILENAME)
+            filename = Path.Combine(New DirectoryInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).Parent.FullName, DEFAULTFILENAME)
         End If
 
         Dim json = JsonConvert.SerializeObject(Me)

@@ -170,7 +170,7 @@ Public Module ActiveDirectoryService
         'Wenn kein Windowsdomänenmitglied verbrechen!
         If CheckDomain() Then
 
-            RaiseEvent Message($"Windows Domäne gefunden. [{System.Environment.UserDomainName}]", MessageType.Info)
+            RaiseEvent Message($"Windows Domäne gefunden. [{Environment.UserDomainName}]", MessageType.Info)
 
             If settings IsNot Nothing Then
                 RaiseEvent Message($"Verbindung wird hergestellt zu: {settings.DomainPath}", MessageType.Info)
@@ -257,8 +257,6 @@ Public Module ActiveDirectoryService
         Return success
     End Function
     Public Function DeleteObjektschutzAdGruppe(name As String) As Boolean
-        Dim dirEntries As DirectoryEntries
-
         Dim objektschutzContainer As DirectoryEntry = Nothing
 
         Dim success As Boolean = False
@@ -266,8 +264,7 @@ Public Module ActiveDirectoryService
             'entfernen aller AccessGroup-Zuordnungen
             objektschutzContainer = GetValmetraContainer(CONTAINERNAME_OBJEKTSCHUTZ)
             If objektschutzContainer IsNot Nothing Then
-                dirEntries = objektschutzContainer.Children
-                For Each accessGroupEntry As DirectoryEntry In dirEntries
+                For Each accessGroupEntry As DirectoryEntry In objektschutzContainer.Children
                     'get groupname:
                     If accessGroupEntry.Name.Replace("CN=", String.Empty).Replace("cn=", String.Empty) = name Then
                         ' Removing the child deletes the group object itself from the directory.
@@ -409,7 +406,7 @@ Public Module ActiveDirectoryService
             Dim newUser As DirectoryEntry = dirEntry.Children.Add($"CN={username}", GetAdItemType(AdItemType.Benutzer))
             newUser.Properties("samAccountName").Value = username
             ' The object must exist in the directory before its Guid can be read and SetPassword
-            ' can be invoked. That is why this first commit carries only samAccountName.
+            ' can be invoked. That is why the first CommitChanges carries only samAccountName.
             newUser.CommitChanges()
             userId = newUser.Guid
             ' The bare user name is used here, with no @ suffix.
@@ -418,9 +415,8 @@ Public Module ActiveDirectoryService
             ' A value of 0 clears any lockout on the new account.
             newUser.Properties("LockOutTime").Value = 0
             If Not String.IsNullOrEmpty(displayName) Then newUser.Properties("displayName").Value = displayName
-            ' &H10200 is 65536 + 512, so UF_DONT_EXPIRE_PASSWD together with UF_NORMAL_ACCOUNT.
-            ' UF_ACCOUNTDISABLE (2) is not set, so the account is enabled.
-            newUser.Properties("userAccountControl").Value = &H10200
+            ' UF_ACCOUNTDISABLE is not set, so the account is enabled.
+            newUser.Properties("userAccountControl").Value = UF_DONT_EXPIRE_PASSWD Or UF_NORMAL_ACCOUNT
 
             newUser.CommitChanges()
             dirEntry.Close()
@@ -626,11 +622,11 @@ Public Module ActiveDirectoryService
     End Function
 
 #Region "Tools"
-    Public Function GetFieldValue(dataReader As System.Data.IDataReader, fieldName As String) As Object
+    Public Function GetFieldValue(dataReader As IDataReader, fieldName As String) As Object
         'DO not change the order
-        Dim result As System.Object = Nothing
+        Dim result As Object = Nothing
         Try
-            Dim fieldOrdinal As Int32 = dataReader.GetOrdinal(fieldName)
+            Dim fieldOrdinal As Integer = dataReader.GetOrdinal(fieldName)
             ' A DBNull field yields Nothing. An unknown fieldName makes GetOrdinal throw.
             If Not dataReader.IsDBNull(fieldOrdinal) Then
                 result = dataReader.GetValue(fieldOrdinal)

@@ -24,8 +24,7 @@ Public Class DomainConnectSettings
             End If
 
             If Not dirEntry.Children Is Nothing Then
-                Dim de As DirectoryEntries = dirEntry.Children
-                For Each item As DirectoryEntry In de
+                For Each item As DirectoryEntry In dirEntry.Children
                     item.Dispose()
                 Next
                 ' Reached only if enumerating every child succeeded.
@@ -66,8 +65,7 @@ Namespace Types
                 End If
 
                 If Not dirEntry.Children Is Nothing Then
-                    Dim de As DirectoryEntries = dirEntry.Children
-                    For Each item As DirectoryEntry In de
+                    For Each item As DirectoryEntry In dirEntry.Children
                         item.Dispose()
                     Next
                     result.ConnectionOk = True

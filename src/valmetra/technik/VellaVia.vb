@@ -217,8 +217,7 @@ Public Module VellaVia
     Public Function DeleteObjektschutzAdGruppe(name As String) As Boolean
         Dim result As Boolean = False
         Try
-            Dim container As DirectoryEntry = Nothing
-            container = GetALNOVIOObjektschutzContainer()
+            Dim container As DirectoryEntry = GetALNOVIOObjektschutzContainer()
             If container IsNot Nothing Then
                 Dim children = container.Children
                 For Each itm As DirectoryEntry In children
