@@ -40,12 +40,18 @@ Public Class ALNOVIOSettings
     End Property
 
     Private mFileName As String = String.Empty
+
+    ''' <summary>settings.json in the folder of the executing assembly, used by Load and Save when no file name is given.</summary>
+    Private Shared Function DefaultFilePath() As String
+        Return Path.Combine(New DirectoryInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).Parent.FullName, DEFAULTFILENAME)
+    End Function
+
     Public Function Load(Optional filename As String = "") As Boolean
         Dim result = False
         If String.IsNullOrWhiteSpace(filename) Then
             ' The default file sits in the folder of the executing assembly, not in the current
             ' directory.
-            mFileName = Path.Combine(New DirectoryInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).Parent.FullName, DEFAULTFILENAME)
+            mFileName = DefaultFilePath()
         Else
             mFileName = filename
         End If
@@ -84,8 +90,7 @@ Public Class ALNOVIOSettings
         Dim result As Boolean = False
 
         If String.IsNullOrWhiteSpace(filename) Then
-            ' As in Load, the default file sits in the folder of the executing assembly.
-            filename = Path.Combine(New DirectoryInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).Parent.FullName, DEFAULTFILENAME)
+            filename = DefaultFilePath()
         End If
 
         Dim json = JsonConvert.SerializeObject(Me)
